@@ -53,6 +53,107 @@ Module Main
     Private tempData(6) As String
 
     ' ------------------------------------------------------------------------------------------------------------
+    ' Main
+    ' Integrate the rates in an MRTG log into byte totals that the saved data file carries between runs
+    ' ------------------------------------------------------------------------------------------------------------
+    Public Sub Main()
+
+      For i = 1 To GetCommandLineArgs().GetUpperBound(0)
+        parameter = GetCommandLineArgs()(i)
+        Select Case parameter.ToLower
+          Case "/q"
+            quiet = True
+          Case "/m"
+            monthBoundary = True
+          Case Else
+            logFileName = parameter
+        End Select
+      Next
+
+      If logFileName = String.Empty Then
+        PrintHelp()
+        Exit Sub
+      End If
+
+      logFileContents = Utility.GetFileContents(logFileName, tempStr)
+      If logFileContents = String.Empty Then
+        ReportError("Could not read log file " & logFileName & ": " & tempStr)
+        Exit Sub
+      End If
+      logFileContents &= vbLf
+
+      ' The first line holds the current counters and is skipped; each later line is time avgIn avgOut
+      ' maxIn maxOut, newest first. FindString leaves pos on a line's last character, so the next call
+      ' starts at the newline that ends it.
+      pos = 1
+      Do
+        Utility.FindString(logFileContents, vbLf, vbLf, pos, foundString)
+        If foundString.Trim = String.Empty Or len > data.GetUpperBound(1) Then Exit Do
+        tempData = foundString.Trim.Split(" "c)
+        For j = 0 To 2
+          data(j, len) = CLng(tempData(j))
+        Next
+        len += 1
+      Loop
+      currentDT = DateTimeOffset.FromUnixTimeSeconds(data(0, 0)).UtcDateTime
+
+      ' The saved line is savedDTSecs then the three totals; without it integration starts at the log's
+      ' oldest entry.
+      savedData = Utility.GetFileContents(saveDataFN)
+      needNewSavedFile = (savedData = String.Empty)
+      If needNewSavedFile Then
+        savedDTSecs = data(0, len - 1)
+      Else
+        tempData = savedData.Trim.Split(" "c)
+        savedDTSecs = CLng(tempData(0))
+        For j = 0 To 2
+          integratedData(j) = CLng(tempData(j + 1))
+        Next
+      End If
+      savedDT = DateTimeOffset.FromUnixTimeSeconds(savedDTSecs).UtcDateTime
+
+      If monthBoundary And (needNewSavedFile Or savedDT.Month <> currentDT.Month Or savedDT.Year <> currentDT.Year) Then
+        Array.Clear(integratedData, 0, integratedData.Length)
+        savedDT = New DateTime(currentDT.Year, currentDT.Month, 1)
+        savedDTSecs = New DateTimeOffset(savedDT, TimeSpan.Zero).ToUnixTimeSeconds()
+      End If
+
+      ' Each entry's rates hold back to its older neighbour's time, cut at the start; row 3 keeps
+      ' those seconds. The oldest stored entry has no neighbour and adds nothing.
+      For i = 0 To len - 2
+        If data(0, i) > savedDTSecs Then
+          data(3, i) = data(0, i) - Math.Max(data(0, i + 1), savedDTSecs)
+          integratedData(0) += data(1, i) * data(3, i)
+          integratedData(1) += data(2, i) * data(3, i)
+          integratedData(2) += (data(1, i) + data(2, i)) * data(3, i)
+        End If
+      Next
+
+      ConditionalWriteline("Log file: " & logFileName, String.Empty, retMask.Verbose)
+      ConditionalWriteline("Period: " & savedDT.ToString("yyyy-MM-dd HH:mm:ss") & " to " & currentDT.ToString("yyyy-MM-dd HH:mm:ss") & " UTC", String.Empty, retMask.Verbose)
+      ConditionalWriteline("Bytes in: " & integratedData(0), integratedData(0).ToString, retMask.Both)
+      ConditionalWriteline("Bytes out: " & integratedData(1), integratedData(1).ToString, retMask.Both)
+      ConditionalWriteline("Bytes total: " & integratedData(2), integratedData(2).ToString, retMask.Both)
+
+      If Not Utility.SaveTextToFile(String.Join(" ", data(0, 0), integratedData(0), integratedData(1), integratedData(2)), saveDataFN) Then
+        ReportError("Could not write saved data file " & saveDataFN)
+      End If
+
+    End Sub
+
+    ' ------------------------------------------------------------------------------------------------------------
+    ' ReportError
+    ' Print an error outside quiet mode, write it to the event log and fail the exit code
+    ' ------------------------------------------------------------------------------------------------------------
+    Private Sub ReportError(Message As String)
+
+      ConditionalWriteline(Message, String.Empty, retMask.Verbose)
+      Utility.WriteToEventLog(Message, "MRTGIntegrator", EventLogEntryType.Error)
+      ExitCode = 1
+
+    End Sub
+
+    ' ------------------------------------------------------------------------------------------------------------
     ' PrintHelp
     ' Print the help text to the console
     ' ------------------------------------------------------------------------------------------------------------

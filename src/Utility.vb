@@ -193,7 +193,7 @@ Public Class Utility
 
     For count As Integer = 0 To directoryEntries.GetUpperBound(0)
       'directories are recursively called
-      Dim index As Integer = directoryEntries(count).LastIndexOf("\")
+      Dim index As Integer = directoryEntries(count).LastIndexOf(System.IO.Path.DirectorySeparatorChar)
       Dim dir As String = _
         directoryEntries(count).Substring( _
           index + 1, _
@@ -213,7 +213,7 @@ Public Class Utility
     Dim fileEntries() As String = System.IO.Directory.GetFiles(sourceDir)
 
     For count As Integer = 0 To fileEntries.GetUpperBound(0)
-      Dim index As Integer = fileEntries(count).LastIndexOf("\")
+      Dim index As Integer = fileEntries(count).LastIndexOf(System.IO.Path.DirectorySeparatorChar)
       Dim filename As String = _
         fileEntries(count).Substring( _
           index + 1, _
@@ -286,7 +286,7 @@ Public Class Utility
     Dim count As Integer = 0
 
     For count = 0 To directoryEntries.GetUpperBound(0)
-      Dim index As Integer = directoryEntries(count).LastIndexOf("\")
+      Dim index As Integer = directoryEntries(count).LastIndexOf(System.IO.Path.DirectorySeparatorChar)
       Dim dir As String = _
         directoryEntries(count).Substring( _
           index + 1, _
@@ -307,7 +307,7 @@ Public Class Utility
     'Process the list of files found in the directory.
     Dim fileEntries() As String = System.IO.Directory.GetFiles(destDir)
     For count = 0 To fileEntries.GetUpperBound(0)
-      Dim index As Integer = fileEntries(count).LastIndexOf("\")
+      Dim index As Integer = fileEntries(count).LastIndexOf(System.IO.Path.DirectorySeparatorChar)
       Dim filename As String = _
         fileEntries(count).Substring( _
           index + 1, _
@@ -409,7 +409,7 @@ BackOut:
     ' Contains and the Binary InStr are both case-sensitive ordinal searches, so they agree on
     ' whether and where the match is. Only the first occurrence is replaced.
     If source.Contains(find) Then
-      Return (source.Substring(0, InStr(source, find, CompareMethod.Binary) - 1) & replace & source.Substring((InStr(source, find, CompareMethod.Binary) + find.Length)))
+      Return (source.Substring(0, InStr(source, find, CompareMethod.Binary) - 1) & replace & source.Substring((InStr(source, find, CompareMethod.Binary) - 1 + find.Length)))
     Else
       Return source
     End If
