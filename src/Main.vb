@@ -135,8 +135,8 @@ Module Main
       ConditionalWriteline("Bytes out: " & integratedData(1), integratedData(1).ToString, retMask.Both)
       ConditionalWriteline("Bytes total: " & integratedData(2), integratedData(2).ToString, retMask.Both)
 
-      If Not Utility.SaveTextToFile(String.Join(" ", data(0, 0), integratedData(0), integratedData(1), integratedData(2)), saveDataFN) Then
-        ReportError("Could not write saved data file " & saveDataFN)
+      If Not Utility.SaveTextToFile(String.Join(" ", data(0, 0), integratedData(0), integratedData(1), integratedData(2)), saveDataFN, tempStr) Then
+        ReportError("Could not write saved data file " & saveDataFN & ": " & tempStr)
       End If
 
     End Sub

@@ -102,12 +102,11 @@ Public Class Utility
   Public Shared Function GetFileContents(ByVal FullPath As String, Optional ByRef ErrInfo As String = "") As String
 
     Dim strContents As String = ""
-    Dim objReader As StreamReader
 
     Try
-      objReader = New StreamReader(FullPath)
-      strContents = objReader.ReadToEnd()
-      objReader.Close()
+      Using objReader As New StreamReader(FullPath)
+        strContents = objReader.ReadToEnd()
+      End Using
       Return strContents
     Catch Excep As Exception
       ErrInfo = Excep.Message
@@ -141,20 +140,20 @@ Public Class Utility
   '                False - Did not succeed (Boolean)
   '                Self-explanatory
   ' ------------------------------------------------------------------------------------------------------------
-  Public Shared Function SaveTextToFile(ByVal strData As String, ByVal FullPath As String, Optional ByVal ErrInfo As String = "") As Boolean
+  Public Shared Function SaveTextToFile(ByVal strData As String, ByVal FullPath As String, Optional ByRef ErrInfo As String = "") As Boolean
 
     Dim Success As Boolean = False
 
     Try
       ' Creates the file or overwrites it completely; nothing is appended.
-      Dim sw As New StreamWriter(FullPath)
-      sw.Write(strData)
-      sw.Close()
+      Using sw As New StreamWriter(FullPath)
+        sw.Write(strData)
+      End Using
       Success = True
       Return Success
     Catch Excep As Exception
       ErrInfo = Excep.Message
-      ' The caller learns of the failure only through this False result.
+      ' The caller learns of the failure through this False result, and of its cause through ErrInfo.
       Return Success
     End Try
 

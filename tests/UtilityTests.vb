@@ -22,7 +22,7 @@ Public Class UtilityTests
   End Sub
 
   <Fact>
-  Public Sub SavedTextReadsBackAndAMissingFileReadsAsEmptyWithTheError()
+  Public Sub SavedTextReadsBackAndAMissingFileReadsAsEmptyWithTheErrorAndAFailedSaveGivesItsError()
     Dim file As String = Path.Combine(workDir, "saved.txt")
     Assert.True(Utility.SaveTextToFile("line one" & vbLf & "line two", file))
     Assert.Equal("line one" & vbLf & "line two", Utility.GetFileContents(file))
@@ -30,6 +30,10 @@ Public Class UtilityTests
     Dim errInfo As String = ""
     Assert.Equal("", Utility.GetFileContents(Path.Combine(workDir, "missing.txt"), errInfo))
     Assert.Contains("missing.txt", errInfo)
+
+    errInfo = ""
+    Assert.False(Utility.SaveTextToFile("text", Path.Combine(workDir, "no-dir", "saved.txt"), errInfo))
+    Assert.Contains("no-dir", errInfo)
   End Sub
 
   <Fact>
