@@ -41,7 +41,7 @@ Module Main
     ''' <summary>
     ''' Three totals, indexes 0 to 2.
     ''' </summary>
-    Private integratedData(2) as long
+    Private integratedData(2) As Long
 
     Private currentDT, savedDT As DateTime
     Private savedDTSecs As Int64
@@ -160,9 +160,9 @@ Module Main
     Public Sub PrintHelp()
 
       ' No quiet text is given, so in quiet mode the help prints nothing.
-      ConditionalWriteline("Usage: MRTGIntegrator.exe [/q] [/m] <Pathname of log file to integrate>", String.Empty, retMask.verbose)
+      ConditionalWriteline("Usage: MRTGIntegrator.exe [/q] [/m] <Pathname of log file to integrate>", String.Empty, retMask.Verbose)
       ' Empty verbose text with a Verbose mask writes a blank line, and only outside quiet mode.
-      ConditionalWriteline(String.Empty, String.Empty, retMask.verbose)
+      ConditionalWriteline(String.Empty, String.Empty, retMask.Verbose)
 
     End Sub
 
@@ -178,7 +178,7 @@ Module Main
       Else
         ' An empty quiet text means nothing at all is printed in quiet mode, not even the newline
         ' the mask asks for.
-        If IfQuiet <> string.Empty Then
+        If IfQuiet <> String.Empty Then
           Console.Write(IfQuiet)
           If ReturnMask = retMask.Both Or ReturnMask = retMask.Quiet Then Console.WriteLine()
         End If
